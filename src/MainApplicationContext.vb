@@ -98,12 +98,18 @@ Public Class MainApplicationContext
         Me.componentsContainer = New Container()
         Me.contextMenu = New ContextMenuStrip(Me.componentsContainer)
         Me.contextMenuItemAppExit = New ToolStripMenuItem()
+        Me.contextMenuItemAppDebug = New ToolStripMenuItem()
 
         'contextMenuItemAppExit
         Me.contextMenuItemAppExit.Name = "cmdAppExit"
         Me.contextMenuItemAppExit.Size = New Size(117, 36)
         Me.contextMenuItemAppExit.Text = "Exit"
-        Me.contextMenu.Items.AddRange(New ToolStripItem() {Me.contextMenuItemAppExit})
+
+        'contextMenuItemAppDebug
+        Me.contextMenuItemAppDebug.Name = "cmdAppDebug"
+        Me.contextMenuItemAppDebug.Size = New Size(117, 36)
+        Me.contextMenuItemAppDebug.Text = "Debug"
+        Me.contextMenu.Items.AddRange(New ToolStripItem() {Me.contextMenuItemAppDebug, Me.contextMenuItemAppExit})
 
         'notifyIconContextMenu
         Me.notify = New NotifyIcon(Me.componentsContainer)
@@ -265,7 +271,7 @@ Public Class MainApplicationContext
     End Sub
 
     Private Sub notify_MouseClick(sender As Object, e As MouseEventArgs) Handles notify.MouseClick
-        If e.Button = Windows.Forms.MouseButtons.Left Then
+        If e.Button = MouseButtons.Left Then
             OpenTrayContext(True)
         End If
     End Sub

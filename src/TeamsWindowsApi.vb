@@ -29,6 +29,18 @@ Public NotInheritable Class TeamsWindowsApi
     End Sub
 
     ''' <summary>
+    ''' Brings the main Teams window that DoDetectMainTeamsWindow found to the front, for the chat
+    ''' with the given users; nothing when it found none.
+    ''' </summary>
+    Public Shared Sub BringTeamsToFront(emails As String())
+        If CurrentTeamsMainWindowHandle = IntPtr.Zero Then Exit Sub
+
+        WindowsApi.ShowWindow(CurrentTeamsMainWindowHandle, 9)
+        WindowsApi.SetForegroundWindow(CurrentTeamsMainWindowHandle)
+        Logging.WriteEventLog(String.Format("Teams chat with '{0}' brought to front.", String.Join(",", emails)), EventLogEntryType.Information)
+    End Sub
+
+    ''' <summary>
     ''' Search all windows for the Teams process
     ''' </summary>
     Public Shared Function GetAllTeamsWindows() As IEnumerable(Of Tuple(Of IntPtr, String, String))

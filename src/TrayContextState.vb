@@ -26,6 +26,14 @@ Public Class TrayContextState
     ''' </summary>
     Public Property UploadedItems As TrayContextStateUploadItem()
     Public Property GuiLng As Integer
+
+    Public Enum ConStates
+        ClientNotConfigured = 0
+        Disconnected = 1
+        Connecting = 2
+        Connected = 3
+        Reconnecting = 4
+    End Enum
 End Class
 
 Public Class TrayContextStateUploadItem
@@ -39,6 +47,11 @@ Public Class TrayContextStateUploadItem
     Public Property ObjectTitle As String
     Public Property AllowOpenineasyjob As Boolean
     Public Property AllowOpeninWebApp As Boolean
+
+    Public Enum UploadStates
+        Queued = 0
+        Uploaded = 1
+    End Enum
 End Class
 
 ''' <summary>

@@ -252,10 +252,8 @@ Public Class ejWebApiHttp
             sb.Append(contextInformation)
 
             Dim httpex As Net.Http.HttpRequestException = DirectCast(ex, Net.Http.HttpRequestException)
-            If httpex.StatusCode.HasValue Then
-                sb.Append("Status: ")
-                sb.AppendLine(CInt(httpex.StatusCode.Value).ToString())
-            End If
+            ' net48's HttpRequestException carries no status code: a refused status is answered by
+            ' HandleHttpClientError, so this one stems from the connection.
 
             sb.AppendLine("Error message:")
             sb.Append(httpex.Message)

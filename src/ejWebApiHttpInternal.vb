@@ -154,7 +154,7 @@ Partial Public Class ejWebApiHttp
                             targetFilePath = Path.GetFullPath(Path.Combine(tempDir, targetFileName))
                         End If
 
-                        If targetFilePath IsNot Nothing AndAlso String.Equals(Path.GetDirectoryName(targetFilePath), Path.TrimEndingDirectorySeparator(tempDir), StringComparison.OrdinalIgnoreCase) Then
+                        If targetFilePath IsNot Nothing AndAlso String.Equals(Path.GetDirectoryName(targetFilePath), tempDir.TrimEnd(Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
                             If File.Exists(targetFilePath) Then
                                 File.Delete(targetFilePath)
                             End If

@@ -56,8 +56,9 @@ Public Class ejWebApiHubCoreConnection
                                                                                         End If
                                                                                         Return handler
                                                                                     End Function
+                                                                               ' net48's ClientWebSocketOptions has no certificate callback: its sockets ask ServicePointManager.
                                                                                s.WebSocketConfiguration = Sub(ws)
-                                                                                                              ws.RemoteCertificateValidationCallback =
+                                                                                                              Net.ServicePointManager.ServerCertificateValidationCallback =
                                                              Function(sender, cert, chain, errors)
                                                                  Return True
                                                              End Function

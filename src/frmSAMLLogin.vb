@@ -66,7 +66,7 @@ Public Class frmSAMLLogin
         Me.SamlOptions.ErrorString = errorstring
         Me.SamlOptions.Handled = True
 
-        Me.DialogResult = Windows.Forms.DialogResult.OK
+        Me.DialogResult = DialogResult.OK
         Me.Close()
     End Sub
 End Class
