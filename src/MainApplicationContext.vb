@@ -277,7 +277,8 @@ Public Class MainApplicationContext
     End Sub
 
     Private Sub contextMenuItemAppExit_Click(sender As Object, e As EventArgs) Handles contextMenuItemAppExit.Click
-        Application.Exit()
+        ' Ends the context's message loop through ExitThread, so ThreadExit logs out and cleans up.
+        Me.ExitThread()
     End Sub
 
 #End Region
@@ -407,7 +408,8 @@ Public Class MainApplicationContext
         Else
             notifyIconAnimation.Stop()
         End If
-        Me.notify.Text = String.Format(textAdded, ApplicationSettings.Current.WebApi_Url)
+        ' A tray icon's text holds at most 63 characters.
+        Me.notify.Text = Strings.Left(String.Format(textAdded, ApplicationSettings.Current.WebApi_Url), 63)
     End Sub
 
     Private Sub notifyIconAnimation_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles notifyIconAnimation.Elapsed

@@ -96,7 +96,7 @@ Public Class ejWebApiHub
 
 
     Public Overridable Sub AllowReconnection()
-        Me._doPreventReconnection = True
+        Me._doPreventReconnection = False
     End Sub
 
 

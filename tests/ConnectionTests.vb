@@ -1,14 +1,30 @@
 Imports System.IO
+Imports System.Net.Http
+Imports Microsoft.Win32
 Imports Newtonsoft.Json
 
-<TestFixture>
+<TestFixture, Order(2)>
 Public Class ConnectionTests
 
-    Private Shared Function OpenSettingsView() As webHostObject
+    ''' <summary>
+    ''' Starts unconfigured, so the tray window opens in its settings view, and acts as its page.
+    ''' </summary>
+    Friend Shared Sub OpenSettingsView()
         ProgramHost.UseCleanSettings()
         ProgramHost.Reinitialize()
-        Return ProgramHost.HostObject(ProgramHost.WaitForTrayContext("settings").web)
-    End Function
+        ProgramHost.WaitForTrayContext("settings")
+    End Sub
+
+    Friend Shared Sub Page(pageCall As Action(Of webHostObject))
+        Dim tray = ProgramHost.TrayContext
+        ProgramHost.CallPage(tray, tray.web, pageCall)
+    End Sub
+
+    Friend Shared Sub SaveAndConnect(url As String, user As String, password As String)
+        OpenSettingsView()
+        Page(Sub(p) p.SaveSettings(url, user, password, "", False, False))
+        ProgramHost.WaitForConnected(url)
+    End Sub
 
     Private Shared Function WaitForGuiError(condition As Func(Of TrayContextGuiError, Boolean)) As TrayContextGuiError
         Dim json = ProgramHost.WaitForPageCall(ProgramHost.TrayContext.web, "SetContextGuiError", Function(s) condition(JsonConvert.DeserializeObject(Of TrayContextGuiError)(s)))
@@ -17,10 +33,8 @@ Public Class ConnectionTests
 
     <Test>
     Public Sub SavingSettingsChecksTheLoginStoresItEncryptedAndConnects()
-        Dim page = OpenSettingsView()
-        page.SaveSettings(StandIn.Url, "anna", "anna-pw", "", False, False)
+        SaveAndConnect(StandIn.Url, "anna", "anna-pw")
 
-        ProgramHost.WaitForConnected(StandIn.Url)
         Dim xml = File.ReadAllText(ApplicationSettings.SettingsFilePath)
         StringAssert.Contains("<WebApi_Url>" & StandIn.Url & "</WebApi_Url>", xml)
         StringAssert.Contains("<WebApi_User>anna</WebApi_User>", xml)
@@ -33,8 +47,8 @@ Public Class ConnectionTests
 
     <Test>
     Public Sub AWrongPasswordIsShownAndNothingIsSaved()
-        Dim page = OpenSettingsView()
-        page.SaveSettings(StandIn.Url, "anna", "wrong", "", False, False)
+        OpenSettingsView()
+        Page(Sub(p) p.SaveSettings(StandIn.Url, "anna", "wrong", "", False, False))
 
         Dim shown = WaitForGuiError(Function(e) Not String.IsNullOrEmpty(e.Message))
         Assert.AreEqual("The user name or password is incorrect.", shown.Message)
@@ -44,31 +58,31 @@ Public Class ConnectionTests
 
     <Test>
     Public Sub ATwoFactorUserIsAskedForTheCodeAndSavesWithIt()
-        Dim page = OpenSettingsView()
-        page.SaveSettings(StandIn.Url, "tom", "tom-pw", "", False, False)
+        OpenSettingsView()
+        Page(Sub(p) p.SaveSettings(StandIn.Url, "tom", "tom-pw", "", True, False))
         Assert.IsTrue(WaitForGuiError(Function(e) e.TOTPTokenRequested).TOTPTokenRequested)
 
-        page.SaveSettings(StandIn.Url, "tom", "tom-pw", StandIn.Totp("tom"), False, False)
-        ' tom's language is German
+        Dim code = StandIn.Totp("tom")
+        Page(Sub(p) p.SaveSettings(StandIn.Url, "tom", "tom-pw", code, True, False))
+        ' tom's language is German; autostart went through the startup task
         ProgramHost.WaitForConnected(StandIn.Url, "Verbunden mit '{0}'")
+        Assert.IsTrue(Functions.GetStartupTaskStatus(Nothing))
     End Sub
 
     <Test>
     Public Sub CheckingTheServerConnectionShowsItsSettingsOrTheError()
-        Dim page = OpenSettingsView()
-        page.CheckServerConnection(StandIn.Url, False)
+        OpenSettingsView()
+        Page(Sub(p) p.CheckServerConnection(StandIn.Url, False))
         Dim settings = ProgramHost.WaitForPageCall(ProgramHost.TrayContext.web, "SetConnectionTestData", Function(s) True)
         Assert.AreEqual(2, JsonConvert.DeserializeObject(Of ejWebApiHttp.GlobalWebSettings)(settings).GenVersion)
 
-        page.CheckServerConnection("http://127.0.0.1:1", False)
+        Page(Sub(p) p.CheckServerConnection("http://127.0.0.1:1", False))
         Assert.IsNotEmpty(WaitForGuiError(Function(e) Not String.IsNullOrEmpty(e.Message)).Message)
     End Sub
 
     <Test>
     Public Sub AStartWithSavedSettingsConnectsWithTheRefreshTokenAndHandlesServerCommands()
-        Dim page = OpenSettingsView()
-        page.SaveSettings(StandIn.Url, "anna", "anna-pw", "", False, False)
-        ProgramHost.WaitForConnected(StandIn.Url)
+        SaveAndConnect(StandIn.Url, "anna", "anna-pw")
 
         ' the stored password no longer works: the refresh token signs in
         ApplicationSettings.Current.WebApi_Password = "changed-since"
@@ -82,6 +96,73 @@ Public Class ConnectionTests
         StandIn.Execute("app:openurl?url=" & Uri.EscapeDataString("https://example.invalid/x?a=1"))
         ProgramHost.WaitFor(Function() opened IsNot Nothing, "executeCommand to reach HandleCommand")
         Assert.AreEqual("https://example.invalid/x?a=1", opened)
+    End Sub
+
+    <Test>
+    Public Sub TheKeepaliveTimerPostsKeepAlive()
+        SaveAndConnect(StandIn.Url, "anna", "anna-pw")
+        Dim before = StandIn.State()("KeepAlives").Count()
+
+        DirectCast(ProgramHost.GetMember(ProgramHost.Hub, "_timerKeepalive"), Timers.Timer).Interval = 100
+        ProgramHost.WaitFor(Function() StandIn.State()("KeepAlives").Count() > before, "a keepalive at the server")
+    End Sub
+
+    <Test>
+    Public Sub WhenTheServerGoesAwayTheProgramReconnectsOnceItIsBack()
+        Using server As New StandIn()
+            SaveAndConnect(server.OwnUrl, "anna", "anna-pw")
+
+            server.Stop()
+            ProgramHost.WaitFor(Function() ProgramHost.NotifyIcon.Text.StartsWith("Not connected. No connection with"), "the disconnected state", 40)
+            server.Start()
+            ProgramHost.WaitForConnected(server.OwnUrl)
+        End Using
+    End Sub
+
+    <Test>
+    Public Sub PauseDisconnectsWithoutReconnectingUntilTheSessionIsUnlocked()
+        SaveAndConnect(StandIn.Url, "anna", "anna-pw")
+
+        StandIn.Execute("app:pauseapplication")
+        ProgramHost.WaitFor(Function() Not ProgramHost.Hub.IsConnected, "the pause")
+        Threading.Thread.Sleep(10000)
+        Assert.IsFalse(ProgramHost.Hub.IsConnected, "reconnected despite the pause")
+
+        ProgramHost.Invoke(ProgramHost.Context, "OnSessionSwitch", Nothing, New SessionSwitchEventArgs(SessionSwitchReason.SessionUnlock))
+        ProgramHost.WaitForConnected(StandIn.Url)
+    End Sub
+
+    <Test>
+    Public Sub ARefusedCallKeepsTheServersStatusAsItsError()
+        Dim api As New ejWebApiHttp(StandIn.Url, "anna", "anna-pw", False)
+        Assert.IsNotNull(api.GetUserWebSettingsAsync().Result)
+        Assert.IsTrue(api.LogoutAsync().Result)
+
+        Assert.IsNull(api.GetUserWebSettingsAsync().Result)
+        Assert.AreEqual("401 Unauthorized", api.LastReadableError)
+    End Sub
+
+    <Test>
+    Public Sub SamlSignInStoresTheUrlWithoutCredentialsAndConnects()
+        OpenSettingsView()
+        Page(Sub(p) p.SaveSettings(StandIn.SamlUrl, "", "", "", False, False))
+
+        ProgramHost.WaitForConnected(StandIn.SamlUrl)
+        ProgramHost.ForgetCachedSettings()
+        Assert.IsTrue(ApplicationSettings.Current.WebApi_UseSAML)
+        Assert.AreEqual(StandIn.SamlUrl, ApplicationSettings.Current.WebApi_Url)
+        Assert.AreEqual("", ApplicationSettings.Current.WebApi_User)
+        Assert.AreEqual("", ApplicationSettings.Current.WebApi_Password)
+    End Sub
+
+    <Test>
+    Public Sub ARefusedSamlSignInIsShown()
+        Using server As New StandIn("--SAMLAuthEnabled", "true", "--SamlRefused", "true")
+            OpenSettingsView()
+            Page(Sub(p) p.SaveSettings(server.OwnUrl, "", "", "", False, False))
+
+            Assert.AreEqual("Sign-in was refused.", WaitForGuiError(Function(e) Not String.IsNullOrEmpty(e.Message)).Message)
+        End Using
     End Sub
 
 End Class

@@ -10,19 +10,33 @@ Imports Microsoft.Web.WebView2.WinForms
 Public NotInheritable Class ProgramHost
 
     Private Shared _context As MainApplicationContext
+    Private Shared _uiThread As Thread
+
+    ''' <summary>
+    ''' Chooses Exit in the tray menu and waits until the program has ended; the next test starts it
+    ''' anew.
+    ''' </summary>
+    Public Shared Sub ExitProgram()
+        Dim menu = DirectCast(GetMember(Context, "contextMenuItemAppExit"), ToolStripMenuItem)
+        Invoke(Context, "Invoke", New Action(Sub() menu.PerformClick()), False)
+        WaitFor(Function() Not _uiThread.IsAlive, "the program's end")
+        _context = Nothing
+    End Sub
 
     Public Shared ReadOnly Property Context As MainApplicationContext
         Get
             If _context Is Nothing Then
                 UseCleanSettings()
                 ' The program starts through its own Main, which makes it the entry assembly.
+                Dim previous = MainApplicationContext.Current
                 Dim exe = GetType(MainApplicationContext).Assembly.Location
                 Dim ui As New Thread(Sub() AppDomain.CurrentDomain.ExecuteAssembly(exe, New String() {}))
                 ui.SetApartmentState(ApartmentState.STA)
                 ui.IsBackground = True
                 ui.Start()
-                WaitFor(Function() MainApplicationContext.Current IsNot Nothing, "the program's start")
+                WaitFor(Function() MainApplicationContext.Current IsNot Nothing AndAlso MainApplicationContext.Current IsNot previous, "the program's start")
                 _context = MainApplicationContext.Current
+                _uiThread = ui
             End If
             Return _context
         End Get
@@ -96,6 +110,14 @@ Public NotInheritable Class ProgramHost
         WaitFor(Function() web.CoreWebView2 IsNot Nothing AndAlso web.CoreWebView2.HostObjects.ContainsKey("external"), "host object")
         Return DirectCast(web.CoreWebView2.HostObjects("external"), webHostObject)
     End Function
+
+    ''' <summary>
+    ''' Calls the form's host object on the form's thread, as the page does through WebView2.
+    ''' </summary>
+    Public Shared Sub CallPage(form As Form, web As WebView2, pageCall As Action(Of webHostObject))
+        Dim page = HostObject(web)
+        form.Invoke(Sub() pageCall(page))
+    End Sub
 
     ''' <summary>
     ''' The argument (JSON text) of the last call of a page function the host made, or Nothing.

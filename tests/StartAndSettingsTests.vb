@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Newtonsoft.Json
 
-<TestFixture>
+<TestFixture, Order(1)>
 Public Class StartAndSettingsTests
 
     <Test>

@@ -14,8 +14,24 @@ Imports Microsoft.Extensions.Configuration
 Imports Microsoft.Extensions.DependencyInjection
 Imports Microsoft.Extensions.Logging
 
+''' <summary>
+''' The hub remoteAppHub; it only counts the connected programs.
+''' </summary>
 Public Class RemoteAppHub
     Inherits Hub
+
+    Public Shared ReadOnly Connected As New Concurrent.ConcurrentDictionary(Of String, Boolean)
+
+    Public Overrides Function OnConnectedAsync() As Task
+        Connected(Context.ConnectionId) = True
+        Return MyBase.OnConnectedAsync()
+    End Function
+
+    Public Overrides Function OnDisconnectedAsync(exception As Exception) As Task
+        Dim removed As Boolean
+        Connected.TryRemove(Context.ConnectionId, removed)
+        Return MyBase.OnDisconnectedAsync(exception)
+    End Function
 End Class
 
 Public Module Program
@@ -74,6 +90,7 @@ Public Module Program
         app.MapPost("/standin/execute", New RequestDelegate(AddressOf ExecuteAsync))
         app.MapGet("/standin/state", New RequestDelegate(Function(ctx) WriteJson(ctx, New With {
             .Commands = State.Commands.ToArray(),
+            .Connections = RemoteAppHub.Connected.Count,
             .KeepAlives = State.KeepAlives.ToArray(),
             .Uploads = State.Uploads.Values.OrderBy(Function(u) u.ID).ToArray()})))
         app.MapGet("/standin/totp", New RequestDelegate(Function(ctx)
