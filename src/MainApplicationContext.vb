@@ -580,7 +580,7 @@ Public Class MainApplicationContext
                            Case DialogResult.OK
                                'Add shortcut upload to queue
                                wp.AddFileToUploadQueue(frmS.Form)
-                           Case DialogResult.Abort
+                           Case DialogResult.Retry
                                'Direct open browser window
                                sharepointUrlRedirectToBrowser = frmS.SharepointUrl
                        End Select
