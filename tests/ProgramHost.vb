@@ -154,6 +154,21 @@ Public NotInheritable Class ProgramHost
                 End Function, "the connection to " & url, 40)
     End Sub
 
+    ''' <summary>
+    ''' Waits for the message box the program shows, closes it (as No or Cancel would) and gives its
+    ''' text.
+    ''' </summary>
+    Public Shared Function CloseMessageBox() As String
+        Dim box As Form = Nothing
+        WaitFor(Function()
+                    box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
+                    Return box IsNot Nothing
+                End Function, "a message box")
+        Dim text = CStr(GetMember(box, "msgbox_text"))
+        box.Invoke(Sub() box.Close())
+        Return text
+    End Function
+
     Public Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
         Dim until = DateTime.Now.AddSeconds(seconds)
         Do Until condition()
