@@ -26,10 +26,6 @@ Public Class CommandTests
         Return found
     End Function
 
-    Private Shared Function LogText() As String
-        Return File.ReadAllText(CStr(ProgramHost.GetMember(GetType(Logging), "_logFile")))
-    End Function
-
     <Test>
     Public Sub OpenShortcutDownloadsTheFileUnderItsNameAndOpensIt()
         Connect()
@@ -58,8 +54,8 @@ Public Class CommandTests
         AddHandler ProgramHost.Hub.OnOpenShortCut, Sub(idshortcut, path, backcompat) idsc = backcompat
         StandIn.Execute("app:openshortcut?path=" & Escape("/nowhere/plan.txt") & "&idsc=99999")
 
-        ProgramHost.WaitFor(Function() idsc = 99999 AndAlso LogText().Contains("Try open file via webapi... (ShortCut: 99999)."), "the fallback in the log")
-        StringAssert.Contains("File path '/nowhere/plan.txt' could not be found.", LogText())
+        ProgramHost.WaitFor(Function() idsc = 99999 AndAlso ProgramHost.LogText().Contains("Try open file via webapi... (ShortCut: 99999)."), "the fallback in the log")
+        StringAssert.Contains("File path '/nowhere/plan.txt' could not be found.", ProgramHost.LogText())
     End Sub
 
     <Test>
@@ -79,7 +75,7 @@ Public Class CommandTests
         Assert.AreEqual("team@example.org?subject=Plan", mailto)
         Assert.AreEqual({"a@example.org", "b@example.org"}, mails)
         ' No Outlook window comes up here: the search gives up and logs it.
-        ProgramHost.WaitFor(Function() LogText().Contains("Could not find outlook 'team@example.org'  window."), "the mailto window search")
+        ProgramHost.WaitFor(Function() ProgramHost.LogText().Contains("Could not find outlook 'team@example.org'  window."), "the mailto window search")
     End Sub
 
     <Test>

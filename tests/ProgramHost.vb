@@ -169,6 +169,15 @@ Public NotInheritable Class ProgramHost
         Return text
     End Function
 
+    ''' <summary>
+    ''' The program's log file as it stands (the program's start sets it up).
+    ''' </summary>
+    Public Shared Function LogText() As String
+        Context.GetType()
+        Dim file = CStr(GetMember(GetType(Logging), "_logFile"))
+        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
     Public Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
         Dim until = DateTime.Now.AddSeconds(seconds)
         Do Until condition()

@@ -47,7 +47,7 @@ Public Class TrayViewTests
 
     <Test>
     Public Sub EmptyingTheLogDeletesIt()
-        ProgramHost.Context.GetType() ' the program's start sets the log up
+        ProgramHost.LogText()
         Logging.WriteEventLog("a line for the log", EventLogEntryType.Information)
         Dim tray = OpenTrayView()
         Dim logFile = CStr(ProgramHost.GetMember(GetType(Logging), "_logFile"))
