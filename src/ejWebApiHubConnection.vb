@@ -151,7 +151,8 @@ Public Class ejWebApiHubConnection
 
     Sub New(webApiConnection As ejWebApiHttp, hubname As String)
         Me.webApiConnection = webApiConnection
-        _hubConnection = New HubConnection(webApiConnection.WebApiUrl & "/signalr")
+        ' useDefaultUrl False: the address already ends in /signalr, which the client would append again.
+        _hubConnection = New HubConnection(webApiConnection.WebApiUrl & "/signalr", False)
         ' Task.Run keeps the await's continuation off the caller's synchronization context, so
         ' blocking with Wait on the Windows Forms thread does not deadlock. The Authorization
         ' header is set before the proxy is created and before Start can be called.

@@ -2,7 +2,8 @@
 ' sign-in service, shortcut uploads and downloads, and the SignalR hub remoteAppHub. Answers are
 ' computed from data.json (overridable on the command line, e.g. --GenVersion 1 --SAMLAuthEnabled true)
 ' and from what it received. Addresses under /standin/ exist only here: they send executeCommand to
-' the connected programs and show what the server received and the current two-factor codes.
+' the connected programs and show what the server received and the current two-factor codes. The
+' classic SignalR protocol of servers before GenVersion 2 is in ClassicSignalR.vb.
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text.Json
@@ -86,11 +87,12 @@ Public Module Program
         app.MapGet("/api.json/saml/LoginNativeClient", New RequestDelegate(Function(ctx) WriteHtml(ctx, "Sign-in finished.")))
         app.MapGet("/sharepoint/{**path}", New RequestDelegate(Function(ctx) WriteHtml(ctx, "<button data-automationid=""uploadCommand"">Upload</button>")))
         app.MapHub(Of RemoteAppHub)("/signalr/remoteAppHub")
+        ClassicSignalR.Map(app, Function(ctx) State.UserOfToken(BearerToken(ctx)))
 
         app.MapPost("/standin/execute", New RequestDelegate(AddressOf ExecuteAsync))
         app.MapGet("/standin/state", New RequestDelegate(Function(ctx) WriteJson(ctx, New With {
             .Commands = State.Commands.ToArray(),
-            .Connections = RemoteAppHub.Connected.Count,
+            .Connections = RemoteAppHub.Connected.Count + ClassicSignalR.Connections.Count,
             .KeepAlives = State.KeepAlives.ToArray(),
             .Uploads = State.Uploads.Values.OrderBy(Function(u) u.ID).ToArray()})))
         app.MapGet("/standin/totp", New RequestDelegate(Function(ctx)
@@ -331,6 +333,7 @@ Public Module Program
     Private Async Function ExecuteAsync(ctx As HttpContext) As Task
         Dim command = Await New StreamReader(ctx.Request.Body).ReadToEndAsync()
         Await Hub.Clients.All.SendAsync("executeCommand", command)
+        ClassicSignalR.Broadcast("remoteAppHub", "executeCommand", command)
         ctx.Response.StatusCode = 204
     End Function
 
