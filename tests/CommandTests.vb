@@ -59,6 +59,18 @@ Public Class CommandTests
     End Sub
 
     <Test>
+    Public Sub OpenShortcutFolderOpensTheFolder()
+        Connect()
+        Dim folder As String = Nothing
+        AddHandler ProgramHost.Hub.OnOpenShortCutFolder, Sub(path) folder = path
+        StandIn.Execute("app:openshortcutfolder?path=" & Escape(Path.GetTempPath()))
+
+        ' As with files, Mono's shell execute reaches no desktop opener here.
+        Assert.AreEqual("The folder could not be opened.", ProgramHost.CloseMessageBox())
+        ProgramHost.WaitFor(Function() folder = Path.GetTempPath(), "the openshortcutfolder event")
+    End Sub
+
+    <Test>
     Public Sub OpenUrlMailtoAndTeamsChatReachTheirHandlers()
         Connect()
         Dim url As String = Nothing, mailto As String = Nothing, mails As String() = Nothing

@@ -83,6 +83,26 @@ Public Class UploadTests
     End Sub
 
     <Test>
+    Public Sub AnOutlookAttachmentDroppedIsWrittenToTheTempFolderAndDeletedAfterUpload()
+        Dim dialog = OpenDialogFromServer("anna", "app:newshortcut?idtable=1&idobject=11")
+        Dim descriptor(511) As Byte
+        Dim name = Text.Encoding.ASCII.GetBytes("offer from mail.txt")
+        Array.Copy(name, 0, descriptor, 76, name.Length)
+        Dim data As New DataObject()
+        data.SetData("FileGroupDescriptor", New MemoryStream(descriptor))
+        data.SetData("FileContents", New MemoryStream(Text.Encoding.UTF8.GetBytes("offer")))
+        dialog.Invoke(Sub() ProgramHost.Invoke(dialog, "OnDragDrop", New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)))
+
+        Dim form = LastForm(dialog, Function(f) f.FileName = "offer from mail.txt")
+        Dim temp = Path.Combine(Path.GetTempPath(), "offer from mail.txt")
+        Assert.AreEqual(temp, form.FilePath)
+        Assert.IsTrue(form.DeleteFileAfterUpload)
+        ProgramHost.CallPage(dialog, dialog.web, Sub(p) p.DoShortCutUpload())
+        ProgramHost.WaitFor(Function() Not File.Exists(temp), "the temp copy to be deleted after the upload")
+        Assert.AreEqual("offer from mail.txt", CStr(StandIn.State()("Uploads").Last()("FileName")))
+    End Sub
+
+    <Test>
     Public Sub TwoQueuedFilesGiveOneFinishedEventWithTheirCount()
         ConnectionTests.SaveAndConnect(StandIn.Url, "anna", "anna-pw")
         Dim finished As New List(Of Integer)
