@@ -33,11 +33,8 @@ Namespace Windows.ApplicationModel
         Private ReadOnly _stateFile As String
 
         Private Sub New(taskId As String)
-            Me.TaskId = taskId
             _stateFile = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "StartupTasks", taskId)
         End Sub
-
-        Public ReadOnly Property TaskId As String
 
         Public ReadOnly Property State As StartupTaskState
             Get

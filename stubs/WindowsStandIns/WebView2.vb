@@ -11,14 +11,11 @@ Namespace Microsoft.Web.WebView2.Core
 
     Public Class CoreWebView2Environment
 
-        Public ReadOnly Property UserDataFolder As String
-
-        Private Sub New(userDataFolder As String)
-            Me.UserDataFolder = userDataFolder
+        Private Sub New()
         End Sub
 
         Public Shared Function CreateAsync(Optional browserExecutableFolder As String = Nothing, Optional userDataFolder As String = Nothing) As Task(Of CoreWebView2Environment)
-            Return Task.FromResult(New CoreWebView2Environment(userDataFolder))
+            Return Task.FromResult(New CoreWebView2Environment())
         End Function
 
     End Class
