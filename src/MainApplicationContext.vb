@@ -413,13 +413,15 @@ Public Class MainApplicationContext
     End Sub
 
     Private Sub notifyIconAnimation_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles notifyIconAnimation.Elapsed
-        If _curNotifyIconAnimationState = 0 Then
-            Me.notify.Icon = My.Resources.main
-            _curNotifyIconAnimationState = 1
-        Else
-            Me.notify.Icon = My.Resources.connecting
-            _curNotifyIconAnimationState = 0
-        End If
+        Invoke(Sub()
+                   If _curNotifyIconAnimationState = 0 Then
+                       Me.notify.Icon = My.Resources.main
+                       _curNotifyIconAnimationState = 1
+                   Else
+                       Me.notify.Icon = My.Resources.connecting
+                       _curNotifyIconAnimationState = 0
+                   End If
+               End Sub)
     End Sub
 
     Private Sub trayContext_OnNewSettings() Handles trayContext.OnNewSettings
@@ -436,7 +438,7 @@ Public Class MainApplicationContext
 
     Private Sub wp_OnConnectionStatusChange(conState As SignalRConnectionState, message As String) Handles wp.OnConnectionStatusChange
         _currentRemoteAppConnectionState = conState
-        UpdateIconNotify()
+        Invoke(AddressOf UpdateIconNotify)
 
         If conState <> SignalRConnectionState.Connected OrElse
            String.IsNullOrEmpty(_reservedProtocolHandlerCommand) Then
@@ -453,7 +455,7 @@ Public Class MainApplicationContext
     End Sub
 
     Private Sub wp_OnShortCutUploadItemChanged() Handles wp.OnShortCutUploadItemChanged
-        UpdateIconNotify()
+        Invoke(AddressOf UpdateIconNotify)
     End Sub
 
     Private Sub wp_OnOpenOutlookMailItem(email As String, mailItemID As String, secondMailItemID As String, weblink As String, expectedAttachmentsCount As Integer) Handles wp.OnOpenOutlookMailItem

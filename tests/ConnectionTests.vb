@@ -108,12 +108,15 @@ Public Class ConnectionTests
     End Sub
 
     <Test>
-    Public Sub WhenTheServerGoesAwayTheProgramReconnectsOnceItIsBack()
+    Public Sub WhenTheServerGoesAwayTheProgramKeepsRunningAndReconnectsOnceItIsBack()
         Using server As New StandIn()
             SaveAndConnect(server.OwnUrl, "anna", "anna-pw")
 
             server.Stop()
             ProgramHost.WaitFor(Function() ProgramHost.NotifyIcon.Text.StartsWith("Not connected. No connection with"), "the disconnected state", 40)
+            ' the tray icon changes while the program retries; its UI thread keeps running
+            Threading.Thread.Sleep(20000)
+            Assert.IsTrue(ProgramHost.IsRunning, "the program's UI thread ended")
             server.Start()
             ProgramHost.WaitForConnected(server.OwnUrl)
         End Using

@@ -19,9 +19,15 @@ Public NotInheritable Class ProgramHost
     Public Shared Sub ExitProgram()
         Dim menu = DirectCast(GetMember(Context, "contextMenuItemAppExit"), ToolStripMenuItem)
         Invoke(Context, "Invoke", New Action(Sub() menu.PerformClick()), False)
-        WaitFor(Function() Not _uiThread.IsAlive, "the program's end")
+        WaitFor(Function() Not IsRunning, "the program's end")
         _context = Nothing
     End Sub
+
+    Public Shared ReadOnly Property IsRunning As Boolean
+        Get
+            Return _uiThread IsNot Nothing AndAlso _uiThread.IsAlive
+        End Get
+    End Property
 
     Public Shared ReadOnly Property Context As MainApplicationContext
         Get
