@@ -106,12 +106,14 @@ Module Functions
     End Function
     ''' <summary>
     ''' Invalid characters are dropped when ReplaceInvalidWithChar is empty, otherwise replaced by
-    ''' that whole string.
+    ''' that whole string. Both halves of a surrogate pair stand for one character from U+10000 on
+    ''' and are kept.
     ''' </summary>
     Public Function SanitizeXmlString(xml As String, Optional ReplaceInvalidWithChar As String = "") As String
         Dim buffer As New StringBuilder(xml.Length)
-        For Each c As Char In xml
-            If IsLegalXmlChar(AscW(c)) Then
+        For i = 0 To xml.Length - 1
+            Dim c As Char = xml(i)
+            If IsLegalXmlChar(AscW(c)) OrElse Char.IsSurrogatePair(xml, i) OrElse (i > 0 AndAlso Char.IsSurrogatePair(xml, i - 1)) Then
                 buffer.Append(c)
             Else
                 If Not String.IsNullOrEmpty(ReplaceInvalidWithChar) Then
@@ -251,6 +253,7 @@ Module Functions
                 ' error counts as not installed.
                 teamsurlkey = baseKey.OpenSubKey("msteams", False)
             End Using
+            teamsurlkey?.Dispose()
             Return teamsurlkey IsNot Nothing
         Catch ex As Exception
         End Try
@@ -317,6 +320,8 @@ Module Functions
 
     Public Async Function GetWebView2Environment(Optional additionalFoldername As String = Nothing) As Task(Of CoreWebView2Environment)
         Dim foldername As String = IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "rentelin software\easyjob Remote Session Enhancer", "WebView2")
+        ' A given folder name keeps a browser profile of its own below that folder.
+        If Not String.IsNullOrEmpty(additionalFoldername) Then foldername = IO.Path.Combine(foldername, additionalFoldername)
         ' Keeps the browser profile in the roaming application data folder; with no browser folder
         ' given, the installed WebView2 runtime is used.
         Return Await CoreWebView2Environment.CreateAsync(Nothing, foldername)

@@ -8,8 +8,9 @@ Public Class MainApplication
     <STAThread()>
     Public Shared Sub Main(args() As String)
 
-        ' try to find other instances of the same exe file started by the current user
-        Dim progList As Process() = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(Assembly.GetEntryAssembly().Location))
+        ' try to find other instances of the same exe file started by the current user, in this session
+        Dim progList As Process() = Process.GetProcessesByName(Path.GetFileNameWithoutExtension(Assembly.GetEntryAssembly().Location)).
+            Where(Function(p) p.SessionId = Process.GetCurrentProcess().SessionId).ToArray()
         ' The process list includes this process, so a count above one means another copy is
         ' running.
         If progList.Count > 1 Then
@@ -55,9 +56,9 @@ Public Class MainApplication
         Try
             ' Create a named pipe client stream.
             Using clientStream As NamedPipeClientStream = New NamedPipeClientStream("rentelin.easyjob.remoteapp")
-                ' Connect has no timeout and waits until the running instance's pipe server
-                ' accepts.
-                clientStream.Connect()
+                ' Connect waits up to 5 seconds for the running instance's pipe server to accept,
+                ' then throws a TimeoutException.
+                clientStream.Connect(5000)
 
                 ' Write the message to the pipe.
                 Using writer As New StreamWriter(clientStream)

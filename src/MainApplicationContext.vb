@@ -134,7 +134,7 @@ Public Class MainApplicationContext
 
 #Region " EVENTS for MainApplicationContext "
 
-    Private Async Sub MainApplicationContext_ThreadExit(sender As Object, e As EventArgs) Handles Me.ThreadExit
+    Private Sub MainApplicationContext_ThreadExit(sender As Object, e As EventArgs) Handles Me.ThreadExit
         If notify IsNot Nothing Then
             notify.Visible = False
             notify.Dispose()
@@ -147,7 +147,9 @@ Public Class MainApplicationContext
         End If
 
         If wp IsNot Nothing Then
-            Await wp.LogOut()
+            ' Waited for on a pool thread: the message loop is ending, so a continuation posted
+            ' back to this thread would never run.
+            Task.Run(Function() wp.LogOut()).Wait()
             wp.Dispose()
             wp = Nothing
         End If
@@ -201,9 +203,9 @@ Public Class MainApplicationContext
         'guarantee that we are in fact on ui thread
         Try
             If _invokeFunc Is Nothing Then
-                'UiThread !!is not yet initialized!!
+                'UiThread !!is not yet initialized!! Actions parked before it run in order.
                 SyncLock _lock
-                    _parkedInvokeAction = ac
+                    _parkedInvokeAction = CType([Delegate].Combine(_parkedInvokeAction, ac), Action)
                 End SyncLock
                 Exit Sub
             End If
@@ -414,6 +416,8 @@ Public Class MainApplicationContext
 
     Private Sub notifyIconAnimation_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles notifyIconAnimation.Elapsed
         Invoke(Sub()
+                   ' A tick queued before the animation was stopped leaves the icon as it is.
+                   If Not notifyIconAnimation.Enabled Then Exit Sub
                    If _curNotifyIconAnimationState = 0 Then
                        Me.notify.Icon = My.Resources.main
                        _curNotifyIconAnimationState = 1

@@ -46,6 +46,9 @@ Public Class NamedPipeCommandListener
                      ' client at a time.
                      pipeServer = New NamedPipeServerStream("rentelin.easyjob.remoteapp")
                      reader = New StreamReader(pipeServer)
+                     ' Dispose closes the pipe, which also ends a wait for a client that does not
+                     ' heed the cancellation, and frees the pipe name for a new listener.
+                     cancellationTokenSource.Token.Register(Sub() reader.Dispose())
 
                      Do
                          Try
@@ -66,7 +69,12 @@ Public Class NamedPipeCommandListener
                              End If
                          Catch ex As Exception
                          Finally
-                             pipeServer.WaitForPipeDrain()
+                             ' A client that has already closed breaks the drain; the next client is
+                             ' still accepted.
+                             Try
+                                 pipeServer.WaitForPipeDrain()
+                             Catch ex As Exception
+                             End Try
 
                              ' Disconnecting frees the single instance so the same stream accepts
                              ' the next client.

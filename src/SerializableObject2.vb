@@ -59,11 +59,13 @@ Public MustInherit Class SerializableObject2
 
     Public Overridable Sub SaveFile(FileName As String)
         _filename = FileName
+        ' Serialized before the file is opened, so a failure leaves the file as it was.
+        Dim sXml As String = Me.Serialize()
         ' FileMode.Create replaces an existing file completely.
         Dim oFileStream As New System.IO.FileStream(FileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
         Dim oWriter As New System.IO.StreamWriter(oFileStream)
 
-        oWriter.WriteLine(Me.Serialize())
+        oWriter.WriteLine(sXml)
         oWriter.Close()
 
         oFileStream.Close()

@@ -41,15 +41,17 @@ Public Class frmOutlookCompose
 
         _composeMailtoUrl = composeMailtoUrl
 
-        'init webview
-        InitWebView2(composeMailtoUrl)
+        'init webview; a failure is logged
+        InitWebView2(composeMailtoUrl).ContinueWith(Sub(t) Logging.WriteEventLog(t.Exception, "Exception"), TaskContinuationOptions.OnlyOnFaulted)
     End Sub
 
     Private Async Function InitWebView2(composeMailtoUrl As String) As Task
         Dim env = Await Microsoft.Web.WebView2.Core.CoreWebView2Environment.CreateAsync(
             userDataFolder:=WebView2Helper.UserDataDirectory)
         Await Me.wv.EnsureCoreWebView2Async(env)
+#If DEBUG Then
         Me.wv.CoreWebView2.OpenDevToolsWindow()
+#End If
         Dim url As String = String.Format("{0}/Content/_WebApi/HTML/outlookZoomSupport.html", ApplicationSettings.Current.WebApi_Url.SanitizeUrl())
         AddHandler wv.NavigationCompleted, AddressOf WebView2_NavigationCompleted
         Me.wv.Source = New Uri(url)

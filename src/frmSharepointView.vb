@@ -69,6 +69,11 @@ Public Class frmSharepointView
         _timerOpenEditMode.Start()
     End Sub
 
+    Private Sub frmSharepointView_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+        ' No page scripts are injected once the form is closed.
+        _timerOpenEditMode.Dispose()
+    End Sub
+
     Private Sub _hostobject_NewFileUploadedEvent(siteUrl As String, listUrl As String, listItemId As String) Handles _hostobject.NewFileUploadedEvent
 
     End Sub

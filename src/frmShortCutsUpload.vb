@@ -132,9 +132,9 @@ Public Class frmShortCutsUpload
             End If
             ' When a new shortcut loses its table or object, the DMS settings are marked unloaded
             ' and the chosen file is dropped. The next SendFormData then checks the DMS settings
-            ' again once both ids are positive.
+            ' again once both ids are set (-3 counts as a table).
             If _DoLoadDMSDetails AndAlso DMSSettingsLoaded Then
-                If _idtable <= 0 OrElse _idobject <= 0 Then
+                If _idtable = 0 OrElse _idobject <= 0 Then
                     Me.DMSSettingsLoaded = False
                     _currentFilePath = Nothing
                     _currentFilename = Nothing
@@ -413,18 +413,23 @@ Public Class frmShortCutsUpload
 
         End If
 
-        ' This DMS check runs once per object selection and needs both ids above zero.
-        If _DoLoadDMSDetails AndAlso Not Me.DMSSettingsLoaded AndAlso _idobject > 0 AndAlso _idtable > 0 Then
+        ' This DMS check runs once per object selection and needs an object above zero and a
+        ' table; -3 (recent projects) is asked for as table 3.
+        If _DoLoadDMSDetails AndAlso Not Me.DMSSettingsLoaded AndAlso _idobject > 0 AndAlso _idtable <> 0 Then
             'Load dms setting for the object
             Dim dmsdetails = Await _webhandler.GetDMSSettings(_idtable, _idobject)
             If dmsdetails IsNot Nothing Then
                 If dmsdetails.ProviderType = 1 Then
                     If Not String.IsNullOrEmpty(dmsdetails.WebUrl) Then
                         ' The dialog ends with Retry, and the caller gets SharepointUrl instead of
-                        ' Form. Return skips sending the form to the page.
-                        DialogResult = DialogResult.Retry
-                        SharepointUrl = dmsdetails.WebUrl
-                        Close()
+                        ' Form. Return skips sending the form to the page. This runs on a pool
+                        ' thread, so the dialog is ended on the UI thread.
+                        Me.Invoke(
+                            Sub()
+                                DialogResult = DialogResult.Retry
+                                SharepointUrl = dmsdetails.WebUrl
+                                Close()
+                            End Sub)
                         Return
                     Else
                         SetFullScreenDropDownPanel()
@@ -445,7 +450,7 @@ Public Class frmShortCutsUpload
                 End If
 
             End If
-        ElseIf Not _DoLoadDMSDetails AndAlso formRefreshReason = 4 AndAlso _idtable > 0 AndAlso _idobject > 0 Then
+        ElseIf Not _DoLoadDMSDetails AndAlso formRefreshReason = 4 AndAlso _idtable <> 0 AndAlso _idobject > 0 Then
             'Reload formdata when the table are changed
             Dim formdata = Await _webhandler.GetShortCutFormData(_idtable, _idobject)
             If formdata IsNot Nothing Then

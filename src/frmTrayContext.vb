@@ -36,8 +36,8 @@ Public Class frmTrayContext
 
         _autostartEnabled = GetStartupTaskStatus(_autostartDisabledReason)
         _logExisting = ExistLogFile()
-        ' Both flags come from the stored setting once at construction; saving settings does
-        ' not update them, so later state keeps the value from opening.
+        ' Both flags come from the stored setting at construction; saving settings updates the
+        ' enabled flag, so later state shows the value just stored.
         _sslCertIgnoreErrShow = ApplicationSettings.Current.WebApi_IgnSSLCertErr
         _sslCertIgnoreErrEnabled = ApplicationSettings.Current.WebApi_IgnSSLCertErr
 
@@ -363,6 +363,7 @@ Public Class frmTrayContext
                               ApplicationSettings.Current.WebApi_Password = password
                               ApplicationSettings.Current.WebApi_IgnSSLCertErr = sslIgnoreCertErr
                               ApplicationSettings.Current.Save()
+                              _sslCertIgnoreErrEnabled = sslIgnoreCertErr
 
                               ' Sent after Save so the page shows the values just stored;
                               ' OnNewSettings then lets the owner act on them on the UI
@@ -441,11 +442,12 @@ Public Class frmTrayContext
     End Sub
 
     ''' <summary>
-    ''' The hub comes from outside and may outlive the form, so its status handler is detached
-    ''' here.
+    ''' The hub comes from outside and may outlive the form, so its status and upload handlers
+    ''' are detached here.
     ''' </summary>
     Private Sub frmTrayContext_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         If _wp IsNot Nothing Then RemoveHandler _wp.OnConnectionStatusChange, AddressOf _wp_OnConnectionStatusChange
+        If _wp IsNot Nothing Then RemoveHandler _wp.OnShortCutUploadItemChanged, AddressOf _wp_OnShortCutUploadItemChanged
         If _hostobject IsNot Nothing Then _hostobject = Nothing
         web.Dispose()
     End Sub

@@ -23,6 +23,10 @@ Partial Class frmTrayContext_BackUp
         'pnlMember1
         '
         Me.pnlMember1.Controls.Add(Me.lblConnectionState)
+        Me.pnlMember1.Controls.Add(Me.pbAnimation)
+        Me.pnlMember1.Controls.Add(Me.lblServerName)
+        Me.pnlMember1.Controls.Add(Me.lblAppName)
+        Me.pnlMember1.Controls.Add(Me.pbLogo)
         Me.flpnlMember3.SetFlowBreak(Me.pnlMember1, True)
         Me.pnlMember1.Location = New System.Drawing.Point(3, 3)
         Me.pnlMember1.Name = "pnlMember1"

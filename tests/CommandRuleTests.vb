@@ -136,6 +136,12 @@ Public Class CommandRuleTests
         Dim args = Request()
         args.SiteName = "Fairs:  Team"
         Assert.AreEqual(Path.Combine(_root, "fairs team - dokumente", "Projects", "P-0005", "plan.txt"), Find(args))
+
+        ' a file name the sanitizing shortens gives the local file's path
+        Synced("Business1", "fairs team - p-0005")
+        NewFile("fairs team - p-0005/siteplan.txt", 100)
+        args.FileName = "site?plan.txt"
+        Assert.AreEqual(Path.Combine(_root, "fairs team - p-0005", "siteplan.txt"), Find(args))
     End Sub
 
     <Test>

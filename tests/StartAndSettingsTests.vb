@@ -22,7 +22,7 @@ Public Class StartAndSettingsTests
         ProgramHost.UseCleanSettings()
         With ApplicationSettings.Current
             .WebApi_Url = "http://127.0.0.1:1"
-            .WebApi_User = "anna"
+            .WebApi_User = "anna " & Char.ConvertFromUtf32(&H1F600)
             .WebApi_Password = "geheim-123"
             .WebApi_RefreshToken = "refresh-456"
             .Save()
@@ -35,7 +35,7 @@ Public Class StartAndSettingsTests
         ProgramHost.ForgetCachedSettings()
         Assert.AreEqual("geheim-123", ApplicationSettings.Current.WebApi_Password)
         Assert.AreEqual("refresh-456", ApplicationSettings.Current.WebApi_RefreshToken)
-        Assert.AreEqual("anna", ApplicationSettings.Current.WebApi_User)
+        Assert.AreEqual("anna " & Char.ConvertFromUtf32(&H1F600), ApplicationSettings.Current.WebApi_User)
     End Sub
 
 End Class

@@ -30,6 +30,16 @@ Public Class TrayViewTests
     End Sub
 
     <Test>
+    Public Sub AClosedTrayViewIsNoLongerCalledByTheHub()
+        Dim tray = OpenTrayView()
+        tray.Invoke(Sub() tray.Close())
+        ProgramHost.WaitFor(Function() tray.IsDisposed, "the tray view to close")
+
+        Dim uploadHandlers = DirectCast(ProgramHost.GetMember(ProgramHost.Hub, "OnShortCutUploadItemChangedEvent"), [Delegate])
+        Assert.IsFalse(uploadHandlers.GetInvocationList().Any(Function(h) h.Target Is tray))
+    End Sub
+
+    <Test>
     Public Sub OpenInTheDesktopClientSendsTheCommandToTheServer()
         Dim tray = OpenTrayView()
         ProgramHost.CallPage(tray, tray.web, Sub(p) p.OpenObjectIneasyjob(3, 7))

@@ -142,14 +142,14 @@ Public Class UploadTests
         Dim found = JsonConvert.DeserializeObject(Of ejWebApiHttp.SearchResultItem())(ProgramHost.WaitForPageCall(dialog.web, "SetShortCutFormAutocomplete", Function(s) True))
         Assert.AreEqual("P-0007 Summer Festival", found(0).Caption)
 
+        ' the project picked from the list loads its upload permission
+        form.IdObject = found(0).Id
+        ProgramHost.CallPage(dialog, dialog.web, Sub(p) p.PassShortcutForm(JsonConvert.SerializeObject(form)))
+        LastForm(dialog, Function(f) f.IdObject = found(0).Id)
         Dim uploads = StandIn.State()("Uploads").Count()
         DropFile(dialog, NewFile("festival.txt", "festival"))
-        form = LastForm(dialog, Function(f) f.FileName = "festival.txt")
-        form.IdObject = found(0).Id
-        ProgramHost.CallPage(dialog, dialog.web, Sub(p)
-                                                     p.PassShortcutForm(JsonConvert.SerializeObject(form))
-                                                     p.DoShortCutUpload()
-                                                 End Sub)
+        Assert.IsTrue(LastForm(dialog, Function(f) f.FileName = "festival.txt").AllowUpload)
+        ProgramHost.CallPage(dialog, dialog.web, Sub(p) p.DoShortCutUpload())
         ProgramHost.WaitFor(Function() StandIn.State()("Uploads").Count() > uploads, "the upload")
         Dim upload = StandIn.State()("Uploads").Last
         Assert.AreEqual(3, CInt(upload("IdTable")))

@@ -40,6 +40,7 @@ Namespace SharePoint
                         Dim tenantID As String = DirectCast(subKey.GetValue("ConfiguredTenantId"), String)
                         If String.IsNullOrEmpty(tenantID) OrElse tenantID <> args.TenantID Then Continue For
                         Using tenants As RegistryKey = subKey.OpenSubKey("Tenants")
+                            If tenants Is Nothing Then Continue For
                             For Each tenantSubKeyName In tenants.GetSubKeyNames
                                 Using tenantSubKey As RegistryKey = tenants.OpenSubKey(tenantSubKeyName)
                                     For Each valueName In tenantSubKey.GetValueNames
@@ -161,11 +162,11 @@ Namespace SharePoint
                     Return True
                 Else
                     If dirPathInfo.GetDirectories.Where(Function(f) f.Name.ToLower = fileName).Count > 0 Then
-                        foundPath = System.IO.Path.Combine(dirPath, args.FileName)
+                        foundPath = System.IO.Path.Combine(dirPath, fileName)
                         Return True
                     Else
                         If dirPathInfo.GetFiles.Where(Function(f) f.Name.ToLower = fileName).Count > 0 Then
-                            foundPath = System.IO.Path.Combine(dirPath, args.FileName)
+                            foundPath = System.IO.Path.Combine(dirPath, fileName)
                             If CheckFileSize(foundPath, args.Size) Then
                                 Return True
                             End If

@@ -1,6 +1,6 @@
-/* Stand-in for Windows' Gdi32.dll CreateRoundRectRgn: built where the OS is not Windows into a file
- * named Gdi32.dll beside the exe, it returns a rounded-rectangle libgdiplus region that Mono's
- * Region.FromHrgn takes. */
+/* Stand-in for Windows' Gdi32.dll CreateRoundRectRgn and DeleteObject: built where the OS is not Windows
+ * into a file named Gdi32.dll beside the exe, it returns a rounded-rectangle libgdiplus region that Mono's
+ * Region.FromHrgn takes, and deletes it again. */
 typedef void GpPath;
 typedef void GpRegion;
 
@@ -9,6 +9,7 @@ extern int GdipAddPathArc(GpPath *path, float x, float y, float width, float hei
 extern int GdipClosePathFigure(GpPath *path);
 extern int GdipCreateRegionPath(GpPath *path, GpRegion **region);
 extern int GdipDeletePath(GpPath *path);
+extern int GdipDeleteRegion(GpRegion *region);
 
 void *CreateRoundRectRgn(int left, int top, int right, int bottom, int widthEllipse, int heightEllipse)
 {
@@ -26,4 +27,9 @@ void *CreateRoundRectRgn(int left, int top, int right, int bottom, int widthElli
     GdipCreateRegionPath(path, &region);
     GdipDeletePath(path);
     return region;
+}
+
+int DeleteObject(void *region)
+{
+    return GdipDeleteRegion(region) == 0;
 }

@@ -9,6 +9,10 @@ Namespace Win32Api.WindowsForms
         <DllImport("Gdi32.dll", EntryPoint:="CreateRoundRectRgn")>
         Public Shared Function CreateRoundRectRgn(ByVal nLeftRect As Integer, ByVal nTopRect As Integer, ByVal nRightRect As Integer, ByVal nBottomRect As Integer, ByVal nWidthEllipse As Integer, ByVal nHeightEllipse As Integer) As IntPtr
         End Function
+
+        <DllImport("Gdi32.dll", EntryPoint:="DeleteObject")>
+        Public Shared Function DeleteObject(ByVal hObject As IntPtr) As Boolean
+        End Function
     End Class
 
     Friend Module Functions
@@ -17,7 +21,10 @@ Namespace Win32Api.WindowsForms
             'Remove the form border style.
             frm.FormBorderStyle = FormBorderStyle.None
 
-            frm.Region = Region.FromHrgn(Wind32Gdi32.CreateRoundRectRgn(0, 0, frm.Width, frm.Height, 20, 20))
+            ' The region copies the handle's shape, so the handle is deleted afterwards.
+            Dim hRgn As IntPtr = Wind32Gdi32.CreateRoundRectRgn(0, 0, frm.Width, frm.Height, 20, 20)
+            frm.Region = Region.FromHrgn(hRgn)
+            Wind32Gdi32.DeleteObject(hRgn)
 
         End Function
 
