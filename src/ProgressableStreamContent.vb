@@ -65,8 +65,9 @@ Friend Class ProgressableStreamContent
                                     End If
 
                                     uploaded = uploaded + length
-                                    ' Example: 8192 of 40960 bytes uploaded gives 20.
-                                    Dim currPerc As Integer = uploaded / size * 100
+                                    ' Example: 8192 of 40960 bytes uploaded gives 20. Without a known
+                                    ' total the percentage stays 0.
+                                    Dim currPerc As Integer = If(size > 0, uploaded / size * 100, 0)
                                     ' The callback fires only when the percentage changes, not
                                     ' once per buffer.
                                     If currPerc <> lastPerc Then
@@ -87,8 +88,9 @@ Friend Class ProgressableStreamContent
     End Function
 
     Protected Overrides Function TryComputeLength(ByRef length As Long) As Boolean
+        ' An unknown length of the wrapped content stays unknown, so the request is sent chunked.
         length = content.Headers.ContentLength.GetValueOrDefault()
-        Return True
+        Return content.Headers.ContentLength.HasValue
     End Function
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

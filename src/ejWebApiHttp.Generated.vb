@@ -14,7 +14,7 @@ Partial Public Class ejWebApiHttp
 
     Public Async Function RegisterRemoteAppClient() As Task(Of Boolean)
         Dim tmpIs = Await CheckTokenValidationAsync()
-        Return True
+        Return tmpIs
     End Function
 
     Public Async Function GetGlobalWebSettingsAsync() As Task(Of GlobalWebSettings)

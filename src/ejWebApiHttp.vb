@@ -47,7 +47,8 @@ Public Class ejWebApiHttp
 
     Public ReadOnly Property AccessToken() As String
         Get
-            CheckTokenValidationAsync()
+            ' Waited for on a pool thread, so a caller on the UI thread does not deadlock.
+            Task.Run(Function() CheckTokenValidationAsync()).Wait()
             Return _accessToken
         End Get
     End Property
@@ -324,7 +325,7 @@ Public Class ejWebApiHttp
         'Context header
         headers.Add("ej-webapi-client", "RemoteApp")
         If (sentClientTime) Then
-            headers.Add("ej-client-time", DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))
+            headers.Add("ej-client-time", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))
         End If
 
         Dim ta As String = String.Format("{0}-{1}", My.Computer.Name, _username)
@@ -352,6 +353,7 @@ Public Class ejWebApiHttp
                 Me._httpClient.Dispose()
                 Me._httpClient = Nothing
             End If
+            If disposing Then _clearUpTimer.Dispose()
             Me._disposed = True
         End If
     End Sub

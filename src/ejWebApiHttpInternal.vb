@@ -72,17 +72,7 @@ Partial Public Class ejWebApiHttp
                                                       Optional ByVal contentType As String = "application/json", Optional ByVal anonymous As Boolean = False, Optional ByVal signalRClientId As String = Nothing) As Task(Of TRes)
         SyncLock _lock
             If _httpClient Is Nothing Then
-                If (Me._sslIgnoreCertErr = True) Then
-                    Dim tmpSocketsHandler As New HttpClientHandler()
-                    tmpSocketsHandler.ServerCertificateCustomValidationCallback = Function(sender As Net.Http.HttpRequestMessage, cert As System.Security.Cryptography.X509Certificates.X509Certificate2, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors)
-                                                                                      Return True ' Return always true => Ignore SSL Errors
-                                                                                  End Function
-                    _httpClient = New HttpClient(tmpSocketsHandler)
-                Else
-                    _httpClient = New HttpClient()
-                End If
-
-                _httpClient.DefaultRequestHeaders.UserAgent.Add(New System.Net.Http.Headers.ProductInfoHeaderValue("easyjobRSE", Assembly.GetExecutingAssembly().GetName().Version.ToString))
+                _httpClient = NewHttpClient()
             End If
         End SyncLock
 
@@ -125,10 +115,30 @@ Partial Public Class ejWebApiHttp
         End Try
     End Function
 
+    ''' <summary>
+    ''' The one shared client every request uses, whichever request makes it first: certificate
+    ''' errors ignored where the settings say so, and the program's user agent.
+    ''' </summary>
+    Private Function NewHttpClient() As HttpClient
+        Dim client As HttpClient
+        If (Me._sslIgnoreCertErr = True) Then
+            Dim tmpSocketsHandler As New HttpClientHandler()
+            tmpSocketsHandler.ServerCertificateCustomValidationCallback = Function(sender As Net.Http.HttpRequestMessage, cert As System.Security.Cryptography.X509Certificates.X509Certificate2, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors)
+                                                                              Return True ' Return always true => Ignore SSL Errors
+                                                                          End Function
+            client = New HttpClient(tmpSocketsHandler)
+        Else
+            client = New HttpClient()
+        End If
+
+        client.DefaultRequestHeaders.UserAgent.Add(New System.Net.Http.Headers.ProductInfoHeaderValue("easyjobRSE", Assembly.GetExecutingAssembly().GetName().Version.ToString))
+        Return client
+    End Function
+
     Protected Async Function DownloadFile(ByVal url As String, ByVal method As HttpMethod, Optional ByVal targetFile As FileInfo = Nothing, Optional ByVal anonymous As Boolean = False) As Task(Of FileInfo)
         SyncLock _lock
             If _httpClient Is Nothing Then
-                _httpClient = New HttpClient()
+                _httpClient = NewHttpClient()
             End If
         End SyncLock
 

@@ -34,7 +34,9 @@ Partial Public Class ejWebApiHttp
             output.Add(_uploadingForm)
         End If
         output.AddRange(_uploadQueue.ToArray())
-        output.AddRange(_finishedUploads)
+        SyncLock _finishTimerLock
+            output.AddRange(_finishedUploads)
+        End SyncLock
         Return output
     End Function
 
@@ -73,10 +75,16 @@ Partial Public Class ejWebApiHttp
         Dim currForm As ShortCutUploadForm = Nothing
         If Not _uploadQueue.TryDequeue(currForm) Then
             SyncLock _uploadlock
+                ' A file added after the failed dequeue saw _uploading still set: a new run takes it up.
+                If Not _uploadQueue.IsEmpty Then
+                    Dim nextRun = Task.Run(AddressOf UploadShortcutFormRec)
+                    Return
+                End If
                 Dim isUploading = _uploading
                 _uploading = False
                 RaiseEvent OnShortCutUploadItemChanged()
-                If (isUploading) Then
+                ' Announced only when files were uploaded; failures keep their message in the list.
+                If (isUploading) AndAlso _countUploadingFiles > 0 Then
                     RaiseEvent OnShortCutUploadFinished(_countUploadingFiles, _lastUploadedFileName)
                     _countUploadingFiles = 0
                 End If
@@ -85,15 +93,17 @@ Partial Public Class ejWebApiHttp
         End If
 
         _uploadingForm = currForm
-        Await UploadShortcutForm(currForm)
-        _countUploadingFiles += 1
-        _lastUploadedFileName = currForm.FileName
+        Dim uploaded = Await UploadShortcutForm(currForm)
+        If uploaded Then
+            _countUploadingFiles += 1
+            _lastUploadedFileName = currForm.FileName
+        End If
         _uploadingForm = Nothing
         SyncLock _finishTimerLock
             _finishedUploads.Insert(0, currForm)
         End SyncLock
 
-        Await TriggerNotifyEvent(currForm.IdTable, currForm.IdObject, e_NotifyEventType.ShortcutAdd)
+        If uploaded Then Await TriggerNotifyEvent(currForm.IdTable, currForm.IdObject, e_NotifyEventType.ShortcutAdd)
         Await UploadShortcutFormRec()
     End Function
 
@@ -106,7 +116,7 @@ Partial Public Class ejWebApiHttp
                 '// Madness: Don't use using(client){...} here, as this will break our reuse of HttpClients ("cannot access deposed object", silly)
                 '// Better keep the client instance 
                 '// Learn more: http://stackoverflow.com/questions/15705092/do-httpclient-and-httpclienthandler-have-to-be-disposed
-                _httpClient = New HttpClient()
+                _httpClient = NewHttpClient()
             End If
         End SyncLock
 
@@ -156,6 +166,8 @@ Partial Public Class ejWebApiHttp
                                 form.Progress = 100
                                 If form.DeleteFileAfterUpload Then
                                     Try
+                                        ' The file is closed first, as an open file cannot be deleted.
+                                        fstream.Dispose()
                                         System.IO.File.Delete(form.FilePath)
                                     Catch ex As Exception
                                         Logging.WriteEventLog(ex, "Error while deleting file.")

@@ -149,7 +149,12 @@ Public Class ejWebApiHub
                     Me._hubConnection = New ejWebApiHubConnection(Me, hubname)
                 End If
 
-                Await Me.StartConnection(isReconnecting)
+                ' A connection that failed to start is released as on a disconnect, so the retry
+                ' signs in anew and builds a new one.
+                If Not Await Me.StartConnection(isReconnecting) Then
+                    DisconnectHub()
+                    Return New ejWebApiHttp.ConnectToHubResponse(False)
+                End If
 
                 Me.IsConnected = True
 

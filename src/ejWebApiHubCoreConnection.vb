@@ -82,16 +82,21 @@ Public Class ejWebApiHubCoreConnection
     End Sub
 
 
+    ' Each passes the connection's event on after the state change, a close with its exception as Error.
     Private Function _hubConnection_Closed(arg As Exception) As Task Handles _hubConnection.Closed
         TriggerStateChange(_hubConnection.State)
+        RaiseEvent Closed()
+        If arg IsNot Nothing Then RaiseEvent [Error](arg)
         Return Task.FromResult(0)
     End Function
     Private Function _hubConnection_Reconnected(arg As String) As Task Handles _hubConnection.Reconnected
         TriggerStateChange(_hubConnection.State)
+        RaiseEvent Reconnected()
         Return Task.FromResult(0)
     End Function
     Private Function _hubConnection_Reconnecting(arg As Exception) As Task Handles _hubConnection.Reconnecting
         TriggerStateChange(_hubConnection.State)
+        RaiseEvent Reconnecting()
         Return Task.FromResult(0)
     End Function
 
@@ -177,7 +182,8 @@ Public Class ejWebApiHubCoreConnection
             Return
         End If
 
-        Await _hubConnection.InvokeAsync(method, args(0), args(1), args(2), args(3), args(4), args(5))
+        ' Six or more arguments go as they are.
+        Await _hubConnection.InvokeCoreAsync(method, args)
 
 
     End Function
@@ -211,7 +217,7 @@ Public Class ejWebApiHubCoreConnection
             Return Await _hubConnection.InvokeAsync(Of T)(method, args(0), args(1), args(2), args(3), args(4))
         End If
 
-        Return Await _hubConnection.InvokeAsync(Of T)(method, args(0), args(1), args(2), args(3), args(4), args(5))
+        Return Await _hubConnection.InvokeCoreAsync(Of T)(method, args)
 
     End Function
 End Class

@@ -31,7 +31,8 @@ Public Class ejWebApiRemoteHub
     Public Overrides Function InvokeFunction(method As String, ParamArray args() As Object) As Task
         ' While not connected, the call is dropped and a completed False task is returned.
         ' Only the Disconnected state schedules a retry. Connecting and reconnecting states
-        ' just drop the call.
+        ' just drop the call, and so does a missing connection.
+        If _hubConnection Is Nothing Then Return Task.FromResult(False)
         If _hubConnection.State <> SignalRConnectionState.Connected Then
             If _hubConnection.State = SignalRConnectionState.Disconnected And Not _doPreventReconnection Then
                 DisconnectHub()
@@ -307,7 +308,9 @@ Public Class ejWebApiRemoteHub
                              ' Try to reconnect
                              Dim reconnected = Await StartConnection(True)
                              If reconnected Then
-                                 ' Connection established successfully
+                                 ' Connection established successfully; the keepalive runs again.
+                                 If _timerKeepalive Is Nothing Then _timerKeepalive = New Timers.Timer With {.Interval = CInt(TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds)}
+                                 _timerKeepalive.Start()
                                  Return
                              End If
                              StartReconnectionTimer()

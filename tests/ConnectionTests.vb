@@ -111,9 +111,15 @@ Public Class ConnectionTests
     Public Sub WhenTheServerGoesAwayTheProgramKeepsRunningAndReconnectsOnceItIsBack()
         Using server As New StandIn()
             SaveAndConnect(server.OwnUrl, "anna", "anna-pw")
+            ' the connection passes its close on as Closed, with the exception as Error
+            Dim connection = DirectCast(ProgramHost.GetMember(ProgramHost.Hub, "_hubConnection"), IWebApiHubConnection)
+            Dim closed = False, closeError As Exception = Nothing
+            AddHandler connection.Closed, Sub() closed = True
+            AddHandler connection.Error, Sub(ex) closeError = ex
 
             server.Stop()
             ProgramHost.WaitFor(Function() ProgramHost.NotifyIcon.Text.StartsWith("Not connected. No connection with"), "the disconnected state", 40)
+            ProgramHost.WaitFor(Function() closed AndAlso closeError IsNot Nothing, "Closed and Error")
             ' the tray icon changes while the program retries; its UI thread keeps running
             Threading.Thread.Sleep(20000)
             Assert.IsTrue(ProgramHost.IsRunning, "the program's UI thread ended")
@@ -136,8 +142,20 @@ Public Class ConnectionTests
     End Sub
 
     <Test>
+    Public Sub AHubThatFailsToStartIsNotConnectedAndDropsCalls()
+        Using wp As New ejWebApiRemoteHub(StandIn.Url, "anna", "anna-pw", False)
+            ' the token the hub starts with is revoked at the server, which refuses the hub then
+            Assert.IsTrue(wp.LogoutAsync().Result)
+            Assert.IsFalse(wp.ConnectToHub("remoteAppHub", False).Result.Success)
+            Assert.IsFalse(wp.IsConnected)
+            Assert.IsTrue(wp.InvokeFunction("keepAlive").Wait(5000))
+        End Using
+    End Sub
+
+    <Test>
     Public Sub ARefusedCallKeepsTheServersStatusAsItsError()
         Dim api As New ejWebApiHttp(StandIn.Url, "anna", "anna-pw", False)
+        Assert.IsNotEmpty(api.AccessToken)
         Assert.IsNotNull(api.GetUserWebSettingsAsync().Result)
         Assert.IsTrue(api.LogoutAsync().Result)
 

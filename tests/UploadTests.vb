@@ -117,14 +117,31 @@ Public Class UploadTests
     End Sub
 
     <Test>
-    Public Sub ARefusedUploadKeepsTheServersMessage()
+    Public Sub ARefusedUploadKeepsTheServersMessageAndIsNotAnnounced()
         ConnectionTests.SaveAndConnect(StandIn.Url, "anna", "anna-pw")
+        Dim finished As New List(Of Integer)
+        AddHandler ProgramHost.Hub.OnShortCutUploadFinished, Sub(count, name) finished.Add(count)
+        Dim notices = StandIn.Commands().Count(Function(c) c = "easyjob:notify?type=1024&id=21")
         Dim form As New ShortCutUploadForm With {.IdTable = 2, .IdObject = 21, .FileName = "desk.txt", .FilePath = NewFile("desk.txt", "x"), .Enqueued = Date.Now}
         ProgramHost.Hub.AddFileToUploadQueue(form)
 
-        ProgramHost.WaitFor(Function() Not ProgramHost.Hub.IsUploadingRunning(), "the upload")
+        ProgramHost.WaitFor(Function() Not CBool(ProgramHost.GetMember(ProgramHost.Hub, "_uploading")), "the upload")
         Assert.IsFalse(form.Uploaded)
         Assert.AreEqual("Uploads are not allowed for this object.", form.ErrorMessage)
+        Assert.IsEmpty(finished)
+        Assert.AreEqual(notices, StandIn.Commands().Count(Function(c) c = "easyjob:notify?type=1024&id=21"), "a shortcut-added notice")
+    End Sub
+
+    <Test>
+    Public Sub ContentOfUnknownLengthIsSentWholeWithItsLengthLeftUnknown()
+        Dim bytes = Text.Encoding.UTF8.GetBytes("stage plan")
+        ' a stream that cannot seek has no length to announce
+        Dim wrapped As New Net.Http.StreamContent(New Security.Cryptography.CryptoStream(New MemoryStream(bytes), New Security.Cryptography.ToBase64Transform(), Security.Cryptography.CryptoStreamMode.Read))
+        Using content As New ProgressableStreamContent(wrapped, Nothing), target As New MemoryStream()
+            Assert.IsNull(content.Headers.ContentLength)
+            content.CopyToAsync(target).Wait()
+            Assert.AreEqual(Convert.ToBase64String(bytes), Text.Encoding.ASCII.GetString(target.ToArray()))
+        End Using
     End Sub
 
     <Test>
