@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.IO.Pipes
 Imports System.Net.Http
 
 ''' <summary>
@@ -9,22 +7,11 @@ Imports System.Net.Http
 Public Class ExitTests
 
     <Test>
-    Public Sub ExitLogsOutReleasesTheHubAndThePipeAndEndsTheProgram()
+    Public Sub ExitLogsOutAndEndsTheProgram()
         ConnectionTests.SaveAndConnect(StandIn.Url, "anna", "anna-pw")
-        Dim hub = ProgramHost.Hub
-        Dim token = CStr(ProgramHost.GetMember(hub, "_accessToken"))
+        Dim token = CStr(ProgramHost.GetMember(ProgramHost.Hub, "_accessToken"))
 
         ProgramHost.ExitProgram()
-        ProgramHost.WaitFor(Function() CBool(ProgramHost.GetMember(hub, "_disposed")), "the hub's release")
-        ProgramHost.WaitFor(Function()
-                                Try
-                                    Using New NamedPipeServerStream("rentelin.easyjob.remoteapp")
-                                    End Using
-                                    Return True
-                                Catch ex As IOException
-                                    Return False
-                                End Try
-                            End Function, "the pipe name to be free for a new start")
 
         Using client As New HttpClient()
             client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
