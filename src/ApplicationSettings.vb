@@ -49,9 +49,9 @@ Public Class ApplicationSettings
     Public Shared ReadOnly Property Current As ApplicationSettings
         Get
             If _current Is Nothing Then
-                Dim ojbSettingsFile As New FileInfo(SettingsFilePath)
-                If ojbSettingsFile.Exists Then
-                    _current = ApplicationSettings.GetDeserializedObject(Of ApplicationSettings)(File.ReadAllText(ojbSettingsFile.FullName))
+                Dim objSettingsFile As New FileInfo(SettingsFilePath)
+                If objSettingsFile.Exists Then
+                    _current = ApplicationSettings.GetDeserializedObject(Of ApplicationSettings)(File.ReadAllText(objSettingsFile.FullName))
                     If _current.WebApi_EncPassword IsNot Nothing Then
                         _current.WebApi_Password = CryptoHelper.DecryptString(_current.WebApi_EncPassword)
                     Else

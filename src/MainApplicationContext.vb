@@ -11,11 +11,11 @@ Public Class MainApplicationContext
 
     Friend Shared ReadOnly Property Current As MainApplicationContext
         Get
-            Return _Currrent
+            Return _Current
         End Get
     End Property
 
-    Private Shared _Currrent As MainApplicationContext
+    Private Shared _Current As MainApplicationContext
 
 #End Region
 
@@ -68,7 +68,7 @@ Public Class MainApplicationContext
 #Region " CONSTRUCTOR "
 
     Public Sub New(ByVal args As String())
-        _Currrent = Me
+        _Current = Me
 
         'start logging (end init will be done on log function call)
         Logging.Init()

@@ -70,14 +70,14 @@ Public Class OutlookApplication
             ' close.
             mailItem.Display(False)
         Catch ex As Exception
-            Dim errrormessage = Functions.GetLngText("Beim Öffnen von Outlook ist ein Fehler aufgetreten.", "An error occurred while opening Outlook.")
+            Dim errorMessage = Functions.GetLngText("Beim Öffnen von Outlook ist ein Fehler aufgetreten.", "An error occurred while opening Outlook.")
             If ex IsNot Nothing Then
-                errrormessage &= vbNewLine & vbNewLine & ex.Message
+                errorMessage &= vbNewLine & vbNewLine & ex.Message
             End If
 
-            errrormessage &= vbNewLine & vbNewLine & Functions.GetLngText("Erneut versuchen?", "Try again?")
+            errorMessage &= vbNewLine & vbNewLine & Functions.GetLngText("Erneut versuchen?", "Try again?")
 
-            If MessageBox.Show(errrormessage, "easyjob Remote Session Enhancer - Outlook Item", MessageBoxButtons.YesNo, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
+            If MessageBox.Show(errorMessage, "easyjob Remote Session Enhancer - Outlook Item", MessageBoxButtons.YesNo, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
                 OpenItemDraft(itemIdHex, secondItemIdHex, expectedAttachmentsCount)
             End If
         End Try

@@ -122,11 +122,11 @@ Partial Public Class ejWebApiHttp
     Private Function NewHttpClient() As HttpClient
         Dim client As HttpClient
         If (Me._sslIgnoreCertErr = True) Then
-            Dim tmpSocketsHandler As New HttpClientHandler()
-            tmpSocketsHandler.ServerCertificateCustomValidationCallback = Function(sender As Net.Http.HttpRequestMessage, cert As System.Security.Cryptography.X509Certificates.X509Certificate2, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors)
+            Dim ignoreCertErrorsHandler As New HttpClientHandler()
+            ignoreCertErrorsHandler.ServerCertificateCustomValidationCallback = Function(sender As Net.Http.HttpRequestMessage, cert As System.Security.Cryptography.X509Certificates.X509Certificate2, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors)
                                                                               Return True ' Return always true => Ignore SSL Errors
                                                                           End Function
-            client = New HttpClient(tmpSocketsHandler)
+            client = New HttpClient(ignoreCertErrorsHandler)
         Else
             client = New HttpClient()
         End If

@@ -271,7 +271,7 @@ Public Class ejWebApiRemoteHub
     End Function
 
     ' Send cyclic keepalive message to reset timeout in the server
-    Private Sub _timerKeepalive_Tick(sender As Object, e As System.EventArgs) Handles _timerKeepalive.Elapsed
+    Private Sub _timerKeepalive_Elapsed(sender As Object, e As System.EventArgs) Handles _timerKeepalive.Elapsed
         ' A tick can still arrive after disposal, so it stops the timer and does nothing else.
         If _disposed Then
             _timerKeepalive?.Stop()

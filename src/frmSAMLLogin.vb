@@ -19,7 +19,7 @@ Public Class frmSAMLLogin
         Me.SamlOptions = args
     End Sub
 
-    Private Sub frmOutlookCompose_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmSAMLLogin_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Invoke(
             New Action(
                 Sub()

@@ -47,7 +47,7 @@ Public Class frmTrayContext
 
     End Sub
 
-    Private Sub frmShortCutsUpload_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmTrayContext_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The returned task is not awaited; success or failure arrives only through
         ' CoreWebView2InitializationCompleted.
         Invoke(New Action(AddressOf web.EnsureCoreWebView2Async))
@@ -93,10 +93,10 @@ Public Class frmTrayContext
             ' as soon as it loads.
             web.CoreWebView2.AddHostObjectToScript("external", _hostobject)
 
-            Dim tc As String = ""
-            If _openSettings Then tc = "settings" Else tc = "traycontext"
+            Dim routerPath As String = ""
+            If _openSettings Then routerPath = "settings" Else routerPath = "traycontext"
 
-            web.CoreWebView2.Navigate(GetRemoteAppIndexPath(tc))
+            web.CoreWebView2.Navigate(GetRemoteAppIndexPath(routerPath))
 
         End If
 
@@ -313,11 +313,11 @@ Public Class frmTrayContext
         If Not String.IsNullOrEmpty(totpcode) Then webApi.TOTPCode = totpcode
         ' The SAML handler is attached only for this login attempt and removed again in the
         ' continuation.
-        AddHandler webApi.OnSamlLoginRequired, AddressOf _wp_OnSamlLoginRequired
+        AddHandler webApi.OnSamlLoginRequired, AddressOf webApi_OnSamlLoginRequired
         Dim task As Task(Of String) = webApi.GetValidAccessToken()
         task.ContinueWith(Sub()
 
-                              RemoveHandler webApi.OnSamlLoginRequired, AddressOf _wp_OnSamlLoginRequired
+                              RemoveHandler webApi.OnSamlLoginRequired, AddressOf webApi_OnSamlLoginRequired
 
                               ' On failure nothing is saved. TOTPTokenRequested lets the page
                               ' ask for a TOTP code, which the next save passes in as
@@ -413,7 +413,7 @@ Public Class frmTrayContext
                           End Sub))
     End Sub
 
-    Private Sub _wp_OnSamlLoginRequired(sender As Object, args As SamlLoginRequiredEventArgs)
+    Private Sub webApi_OnSamlLoginRequired(sender As Object, args As SamlLoginRequiredEventArgs)
         ' The modal SAML dialog deactivates this form; without the flag Deactivate would close
         ' the tray pop-up underneath the dialog.
         _preventClosing = True

@@ -62,8 +62,8 @@ Namespace SharePoint
         ''' wins over a cleaned-up one.
         ''' </summary>
         Private Shared Function TryFindAndOpenItem(dirPath As String, args As OpenLocalOneDriveItemRequest, ByRef foundPath As String) As Boolean
-            If TryFindAndOpenItem1(dirPath, args, foundPath) Then Return True
-            If TryFindAndOpenItem2(dirPath, args, foundPath) Then Return True
+            If TryFindAndOpenItemByName(dirPath, args, foundPath) Then Return True
+            If TryFindAndOpenItemBySanitizedName(dirPath, args, foundPath) Then Return True
             Return False
         End Function
 
@@ -74,7 +74,7 @@ Namespace SharePoint
         ''' then each path segment as a synced root, and last a search under folders whose name
         ''' contains "onedrive".
         ''' </summary>
-        Private Shared Function TryFindAndOpenItem1(dirPath As String, args As OpenLocalOneDriveItemRequest, ByRef foundPath As String) As Boolean
+        Private Shared Function TryFindAndOpenItemByName(dirPath As String, args As OpenLocalOneDriveItemRequest, ByRef foundPath As String) As Boolean
             Dim dirPathInfo As New DirectoryInfo(dirPath)
             ' An empty FileName becomes "", so the matched folder itself is taken as the target.
             Dim fileName = If(String.IsNullOrEmpty(args.FileName), "", args.FileName.ToLower)
@@ -139,9 +139,9 @@ Namespace SharePoint
         End Function
 
         ''' <summary>
-        ''' Runs the same steps as TryFindAndOpenItem1, but every request name is sanitized first.
+        ''' Runs the same steps as TryFindAndOpenItemByName, but every request name is sanitized first.
         ''' </summary>
-        Private Shared Function TryFindAndOpenItem2(dirPath As String, args As OpenLocalOneDriveItemRequest, ByRef foundPath As String) As Boolean
+        Private Shared Function TryFindAndOpenItemBySanitizedName(dirPath As String, args As OpenLocalOneDriveItemRequest, ByRef foundPath As String) As Boolean
             Dim dirPathInfo As New DirectoryInfo(dirPath)
             Dim fileName = GetSanitizedName(args.FileName)
             Dim sanitizedSiteName As String = GetSanitizedName(args.SiteName)

@@ -5,7 +5,7 @@ Namespace Win32Api.WindowsForms
     ''' Runs after the border is removed, so the region matches the borderless size. A later resize
     ''' is not clipped again. Corners use a 20×20 ellipse.
     ''' </summary>
-    Friend Class Wind32Gdi32
+    Friend Class Win32Gdi32
         <DllImport("Gdi32.dll", EntryPoint:="CreateRoundRectRgn")>
         Public Shared Function CreateRoundRectRgn(ByVal nLeftRect As Integer, ByVal nTopRect As Integer, ByVal nRightRect As Integer, ByVal nBottomRect As Integer, ByVal nWidthEllipse As Integer, ByVal nHeightEllipse As Integer) As IntPtr
         End Function
@@ -22,9 +22,9 @@ Namespace Win32Api.WindowsForms
             frm.FormBorderStyle = FormBorderStyle.None
 
             ' The region copies the handle's shape, so the handle is deleted afterwards.
-            Dim hRgn As IntPtr = Wind32Gdi32.CreateRoundRectRgn(0, 0, frm.Width, frm.Height, 20, 20)
+            Dim hRgn As IntPtr = Win32Gdi32.CreateRoundRectRgn(0, 0, frm.Width, frm.Height, 20, 20)
             frm.Region = Region.FromHrgn(hRgn)
-            Wind32Gdi32.DeleteObject(hRgn)
+            Win32Gdi32.DeleteObject(hRgn)
 
         End Function
 
