@@ -296,7 +296,6 @@ Module Functions
 
     Public Function GetExceptionContent(ex As Exception, Optional additionalmessage As String = "", Optional inclDetails As Boolean = True) As String
         If (ex Is Nothing) Then Return Nothing
-        Dim vbNewLine As String = vbCrLf
         Dim exMessage As String = ex.Message
         Dim fullName As String = ex.GetType().FullName
         If String.IsNullOrEmpty(exMessage) Then exMessage = ex.GetType().Name

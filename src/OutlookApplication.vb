@@ -11,9 +11,7 @@ Public Class OutlookApplication
             ' told apart from them afterwards.
             Dim allWindows = OutlookWindowsApi.GetAllOutlookWindows()
 
-            Dim outlookApp As OutlookWin.Application
-            Dim newOutlookApp As New OutlookWin.Application()
-            outlookApp = newOutlookApp
+            Dim outlookApp As New OutlookWin.Application()
 
             Dim outlook = outlookApp.GetNamespace("MAPI")
 

@@ -252,15 +252,14 @@ Public Class ejWebApiHttp
             sb.Append("Context: ")
             sb.Append(contextInformation)
 
-            Dim httpex As Net.Http.HttpRequestException = DirectCast(ex, Net.Http.HttpRequestException)
             ' net48's HttpRequestException carries no status code: a refused status is answered by
             ' HandleHttpClientError, so this one stems from the connection.
 
             sb.AppendLine("Error message:")
-            sb.Append(httpex.Message)
+            sb.Append(ex.Message)
             log = sb.ToString()
 
-            readableError = httpex.Message
+            readableError = ex.Message
         Else
             Dim sb As New StringBuilder()
             sb.Append("Context: ")
@@ -328,13 +327,11 @@ Public Class ejWebApiHttp
             headers.Add("ej-client-time", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))
         End If
 
-        Dim ta As String = String.Format("{0}-{1}", My.Computer.Name, _username)
-        headers.Add("ej-req-context", ta.ToLower())
+        headers.Add("ej-req-context", String.Format("{0}-{1}", My.Computer.Name, _username).ToLower())
         headers.Add("Accept", acceptHeader)
 
         Try
-            Dim tmpLng As Boolean? = (ApplicationSettings.Current.Language = 1)
-            If (tmpLng.GetValueOrDefault()) Then
+            If ApplicationSettings.Current.Language = 1 Then
                 headers.Add("Accept-Language", "en")
             Else
                 headers.Add("Accept-Language", "de")

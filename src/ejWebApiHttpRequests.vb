@@ -13,8 +13,7 @@ Partial Public Class ejWebApiHttp
     End Function
 
     Public Async Function RegisterRemoteAppClient() As Task(Of Boolean)
-        Dim tmpIs = Await CheckTokenValidationAsync()
-        Return tmpIs
+        Return Await CheckTokenValidationAsync()
     End Function
 
     Public Async Function GetGlobalWebSettingsAsync() As Task(Of GlobalWebSettings)

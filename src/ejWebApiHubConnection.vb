@@ -144,8 +144,7 @@ Public Class ejWebApiHubConnection
             If _hubConnection.Headers.ContainsKey("Authorization") Then
                 _hubConnection.Headers.Remove("Authorization")
             End If
-            Dim head = _hubConnection.Headers
-            head.Add("Authorization", "Bearer " & Await webApiConnection.GetValidAccessToken())
+            _hubConnection.Headers.Add("Authorization", "Bearer " & Await webApiConnection.GetValidAccessToken())
         End If
     End Function
 

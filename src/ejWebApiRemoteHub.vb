@@ -196,7 +196,7 @@ Public Class ejWebApiRemoteHub
             _timerReconnection = New Timers.Timer
             ' One attempt 5 s after the start. The Elapsed handler stops the timer, and a
             ' failed attempt creates a new timer.
-            _timerReconnection.Interval = CInt(TimeSpan.FromSeconds(5).TotalMilliseconds)
+            _timerReconnection.Interval = TimeSpan.FromSeconds(5).TotalMilliseconds
             _timerReconnection.Start()
         End SyncLock
     End Sub
@@ -251,7 +251,7 @@ Public Class ejWebApiRemoteHub
             _timerKeepalive = New Timers.Timer
             ' Next(0, 15) returns 0 to 14, so keepalives go every 36 to 50 seconds, e.g. 50 -
             ' 7 = 43 s. This varies the timing between ticks and between instances.
-            _timerKeepalive.Interval = CInt(TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds)
+            _timerKeepalive.Interval = TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds
             _timerKeepalive.Start()
         End SyncLock
 
@@ -288,7 +288,7 @@ Public Class ejWebApiRemoteHub
 
         ' Re-checked because a state change can set the field to Nothing while the keepalive
         ' runs. A new random interval is drawn for each tick.
-        If _timerKeepalive IsNot Nothing Then _timerKeepalive.Interval = CInt(TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds) : _timerKeepalive.Start()
+        If _timerKeepalive IsNot Nothing Then _timerKeepalive.Interval = TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds : _timerKeepalive.Start()
     End Sub
 
     Private Sub _timerReconnection_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles _timerReconnection.Elapsed
@@ -309,7 +309,7 @@ Public Class ejWebApiRemoteHub
                              Dim reconnected = Await StartConnection(True)
                              If reconnected Then
                                  ' Connection established successfully; the keepalive runs again.
-                                 If _timerKeepalive Is Nothing Then _timerKeepalive = New Timers.Timer With {.Interval = CInt(TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds)}
+                                 If _timerKeepalive Is Nothing Then _timerKeepalive = New Timers.Timer With {.Interval = TimeSpan.FromSeconds(50 - _rnd.Next(0, 15)).TotalMilliseconds}
                                  _timerKeepalive.Start()
                                  Return
                              End If

@@ -254,7 +254,7 @@ Public Class frmTrayContext
                                           ' certificate check failed, so the page gets
                                           ' SSLCertificateErrorOccured and can offer to ignore
                                           ' certificate errors.
-                                          If TypeOf CType(webApi.LastException, HttpRequestException).InnerException Is AuthenticationException Then
+                                          If TypeOf webApi.LastException.InnerException Is AuthenticationException Then
                                               isSSLError = True
                                           End If
                                       End If
