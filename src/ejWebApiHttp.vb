@@ -145,9 +145,9 @@ Public Class ejWebApiHttp
 
         If idtable = 1 Then
             command = "easyjob:OpenAddress?id=" & idobject
-        ElseIf idtable = 2 Then
+        ElseIf idtable = e_Table.StockType Then
             command = "easyjob:OpenItem?id=" & idobject
-        ElseIf idtable = 3 Then
+        ElseIf idtable = e_Table.Project Then
             command = "easyjob:OpenProject?id=" & idobject
         ElseIf idtable = 4 Then
             command = "easyjob:OpenJob?id=" & idobject
@@ -180,9 +180,9 @@ Public Class ejWebApiHttp
 
         If idtable = 1 Then
             url = "#/address/" & idobject
-        ElseIf idtable = 2 Then
+        ElseIf idtable = e_Table.StockType Then
             url = "#/items/" & idobject
-        ElseIf idtable = 3 Then
+        ElseIf idtable = e_Table.Project Then
             url = "#/project/" & idobject
         ElseIf idtable = 34 Then
             url = "#/activity/" & idobject

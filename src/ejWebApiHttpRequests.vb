@@ -45,14 +45,14 @@ Partial Public Class ejWebApiHttp
 
     Public Async Function GetShortCutFormData(ByVal idtable As Integer, ByVal idobject As Integer) As Task(Of ShortCutFormData)
         If idtable = -3 Then
-            idtable = 3
+            idtable = e_Table.Project
         End If
         Return Await Me.ExecuteWebApiRequest(Of Object, ShortCutFormData)("ShortCuts/GetFormData?id=" & idobject & "&idtable=" & idtable, Net.Http.HttpMethod.Get, Nothing, String.Format("GetShortCutFormData({0},{1})", idtable, idobject))
     End Function
 
     Public Async Function GetDMSSettings(ByVal idtable As Integer, ByVal idobject As Integer) As Task(Of DMSDetails)
         If idtable = -3 Then
-            idtable = 3
+            idtable = e_Table.Project
         End If
         Return Await Me.ExecuteWebApiRequest(Of Object, DMSDetails)("DMS/Details?id=" & idobject & "&table=" & idtable, Net.Http.HttpMethod.Get, Nothing, String.Format("GetDMSSettings({0}, {1})", idtable, idobject))
     End Function
@@ -74,9 +74,9 @@ Partial Public Class ejWebApiHttp
 
         If notifyType <= 0 Then
             notifyType = e_NotifyEventType.All
-            If (idtable = 3) Then
+            If (idtable = e_Table.Project) Then
                 notifyType = e_NotifyEventType.ProjectUpdate
-            ElseIf (idtable = 2) Then
+            ElseIf (idtable = e_Table.StockType) Then
                 notifyType = e_NotifyEventType.ShortcutAdd
             End If
         End If

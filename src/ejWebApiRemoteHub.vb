@@ -149,7 +149,7 @@ Public Class ejWebApiRemoteHub
 
         ' The keepalive timer is discarded rather than only stopped. ConnectToRemoteHub
         ' creates a fresh one after the next successful connect.
-        If state = 0 Then
+        If state = SignalRConnectionState.Disconnected Then
             If _timerKeepalive IsNot Nothing Then
                 _timerKeepalive.Stop()
                 _timerKeepalive = Nothing

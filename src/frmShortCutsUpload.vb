@@ -233,7 +233,7 @@ Public Class frmShortCutsUpload
         result.ImageBase64 = _currentThumbnailBase64
         ' The -3 entry exists only in the table list and is added only when table 3 is offered, so
         ' it is sent as table 3. The AllowOpen flags below use this mapped id.
-        result.IdTable = If(_idtable = -3, 3, _idtable)
+        result.IdTable = If(_idtable = -3, e_Table.Project, _idtable)
         result.IdObject = _idobject
         result.Enqueued = Date.Now
         result.ObjectTitle = _objectTitle
@@ -371,7 +371,7 @@ Public Class frmShortCutsUpload
                         If list.Count > 0 Then
                             ' The "Recent projects" entry is added only when table 3 is offered,
                             ' matching the mapping back to 3 on upload.
-                            If list.Where(Function(p) p.Id = 3).Count > 0 Then
+                            If list.Where(Function(p) p.Id = e_Table.Project).Count > 0 Then
                                 list.Add(New ejWebApiHttp.TableViewModel With {
                                     .Id = -3,
                                     .Caption = Functions.GetLngText("Letzte Projekte", "Recent projects")})
