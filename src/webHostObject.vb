@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 Imports Newtonsoft.Json
-Imports rentelin.easyjob.WebApi.Desktop.Classes
 
 ''' <summary>
 ''' COM visibility with a dual interface lets the web page call these public methods by name, so

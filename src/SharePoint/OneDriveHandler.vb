@@ -1,5 +1,4 @@
 Imports Microsoft.Win32
-Imports follow.defaultApps.sharepoint
 Imports System.IO
 
 Namespace SharePoint
