@@ -1,14 +1,16 @@
 ' Stand-in for the WebApi server the program talks to: token grants, the api.json calls, the
 ' sign-in service, shortcut uploads and downloads, and the SignalR hub remoteAppHub. Answers are
-' computed from data.json (overridable on the command line, e.g. --GenVersion 1 --SAMLAuthEnabled true)
-' and from what it received. Addresses under /standin/ exist only here: they send executeCommand to
-' the connected programs and show what the server received and the current two-factor codes. The
-' classic SignalR protocol of servers before GenVersion 2 is in ClassicSignalR.vb.
+' computed from data.json (overridable on the command line, e.g. --GenVersion 1 --SAMLAuthEnabled true,
+' --ServerSentEventsOnly true for a hub without WebSockets) and from what it received. Addresses under
+' /standin/ exist only here: they send executeCommand to the connected programs and show what the
+' server received and the current two-factor codes. The classic SignalR protocol of servers before
+' GenVersion 2 is in ClassicSignalR.vb.
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text.Json
 Imports Microsoft.AspNetCore.Builder
 Imports Microsoft.AspNetCore.Http
+Imports Microsoft.AspNetCore.Http.Connections
 Imports Microsoft.AspNetCore.Routing
 Imports Microsoft.AspNetCore.SignalR
 Imports Microsoft.Extensions.Configuration
@@ -49,7 +51,8 @@ Public Module Program
             {"--GenVersion", "Global:GenVersion"},
             {"--SAMLAuthEnabled", "Global:SAMLAuthEnabled"},
             {"--SamlRefused", "Saml:Refused"},
-            {"--TokenLifetimeSeconds", "TokenLifetimeSeconds"}})
+            {"--TokenLifetimeSeconds", "TokenLifetimeSeconds"},
+            {"--ServerSentEventsOnly", "ServerSentEventsOnly"}})
         builder.Services.AddSignalR()
         builder.Logging.SetMinimumLevel(LogLevel.Warning)
         Data = builder.Configuration.Get(Of StandInData)()
@@ -86,7 +89,7 @@ Public Module Program
         app.MapGet("/api.json/saml/login", New RequestDelegate(AddressOf SamlLogin))
         app.MapGet("/api.json/saml/LoginNativeClient", New RequestDelegate(Function(ctx) WriteHtml(ctx, "Sign-in finished.")))
         app.MapGet("/sharepoint/{**path}", New RequestDelegate(Function(ctx) WriteHtml(ctx, "<button data-automationid=""uploadCommand"">Upload</button>")))
-        app.MapHub(Of RemoteAppHub)("/signalr/remoteAppHub")
+        app.MapHub(Of RemoteAppHub)("/signalr/remoteAppHub", Sub(o) If Data.ServerSentEventsOnly Then o.Transports = HttpTransportType.ServerSentEvents)
         ClassicSignalR.Map(app, Function(ctx) State.UserOfToken(BearerToken(ctx)))
 
         app.MapPost("/standin/execute", New RequestDelegate(AddressOf ExecuteAsync))

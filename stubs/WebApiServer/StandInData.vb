@@ -52,6 +52,7 @@ Public Class StandInData
     Public Property [Global] As New GlobalWebSettings
     Public Property TokenLifetimeSeconds As Integer = 3600
     Public Property TokenSigningKey As String
+    Public Property ServerSentEventsOnly As Boolean
     Public Property Saml As New SamlSettings
     Public Property Users As New List(Of UserEntry)
     Public Property Tables As New List(Of TableEntry)
