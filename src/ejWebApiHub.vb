@@ -16,6 +16,7 @@ Public Class ejWebApiHub
     Public Property ConnectionStateMessage As String
 
     Protected _doPreventReconnection As Boolean
+    Private _hubLock As New Object()
 
     Sub New(webapiurl As String, username As String, password As String, sslIgnoreCertErr As Boolean)
         MyBase.New(webapiurl, username, password, sslIgnoreCertErr)
@@ -30,7 +31,9 @@ Public Class ejWebApiHub
 
     Public Overridable Sub DisconnectHub(Optional preventReconnection As Boolean = False)
 
-        SyncLock _lock
+        ' A lock of the hub's own, not the HTTP client's _lock: disposing the connection can make a
+        ' request that asks for a new token, and that request takes _lock on another thread.
+        SyncLock _hubLock
             Try
                 _accessTokenValidUntil = DateTime.MinValue
                 ' Once set, the prevent-reconnection flag stays set here; a later call with False

@@ -6,6 +6,19 @@ Imports System.Net.Http
 <TestFixture, Order(99)>
 Public Class ExitTests
 
+    ' Exit waits for this logout on a pool thread; the program runs once per test run, so the one Exit is
+    ' the next case's. Over Server-Sent Events the hub's stop sends a request of its own, for which the
+    ' token (cleared by the disconnect) is asked for anew.
+    <Test, Order(1)>
+    Public Sub ExitsLogoutEndsWhenTheHubRunsOverServerSentEvents()
+        Using server As New StandIn("--ServerSentEventsOnly", "true")
+            ConnectionTests.SaveAndConnect(server.OwnUrl, "anna", "anna-pw")
+            Dim hub = ProgramHost.Hub
+
+            Assert.IsTrue(Task.Run(Function() hub.LogOut()).Wait(TimeSpan.FromSeconds(20)), "the logout did not end")
+        End Using
+    End Sub
+
     <Test>
     Public Sub ExitLogsOutAndEndsTheProgram()
         ConnectionTests.SaveAndConnect(StandIn.Url, "anna", "anna-pw")
